@@ -98,3 +98,16 @@ Public Class Outbox
         Directory.Delete(_cartella, True)
     End Sub
 End Class
+
+Public Module Posta
+    ''' <summary>Fills a sender with two recipients in MailTo, a CC, a CCN, two lines of body and one attachment.</summary>
+    Public Function Compila(Of T As SendMail.APostino)(ByVal postino As T, ByVal allegato As String) As T
+        postino.MailTo = "a@example.com;b@example.com"
+        postino.CC = "c@example.com"
+        postino.CCN = "d@example.com"
+        postino.Oggetto = "Prova"
+        postino.Testo = "riga uno" & vbCrLf & "riga due"
+        postino.fileAllegati = New List(Of String) From {allegato}
+        Return postino
+    End Function
+End Module

@@ -2,17 +2,8 @@ Public Class OutlookSendTests
     <Fact>
     Public Sub SendsEveryFieldWithAnHtmlBody()
         Using ini As New SendMailIni("[impostazioni]", "formatomail=html", "[/impostazioni]"), outbox As New Outbox()
-            Dim ok As Boolean
-            Dim postino As New SendMail.OutlookSend(False, ok)
-            Assert.True(ok)
-            postino.MailTo = "a@example.com;b@example.com"
-            postino.CC = "c@example.com"
-            postino.CCN = "d@example.com"
-            postino.Oggetto = "Prova"
-            postino.Testo = "riga uno" & vbCrLf & "riga due"
-            postino.fileAllegati = New List(Of String) From {"/tmp/allegato.txt"}
             Dim err As String = ""
-            Assert.True(postino.InviaMail(err), err)
+            Assert.True(Compila(New SendMail.OutlookSend(False), "/tmp/allegato.txt").InviaMail(err), err)
             Assert.Equal(String.Join(Environment.NewLine, "To: a@example.com;b@example.com", "CC: c@example.com", "BCC: d@example.com",
                 "Subject: Prova", "BodyFormat: olFormatHTML", "Attachment: /tmp/allegato.txt", "State: sent", "", "riga uno<br>riga due"), outbox.Registrato())
         End Using

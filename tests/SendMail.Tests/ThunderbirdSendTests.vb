@@ -18,15 +18,8 @@ Public Class ThunderbirdSendTests
     <Fact>
     Public Sub StartsTheExecutableWithTheComposeFields()
         Dim script As String = Registratore()
-        Dim postino As New SendMail.ThunderbirdSend(script)
-        postino.MailTo = "a@example.com;b@example.com"
-        postino.CC = "c@example.com"
-        postino.CCN = "d@example.com"
-        postino.Oggetto = "Prova"
-        postino.Testo = "riga uno" & vbCrLf & "riga due"
-        postino.fileAllegati = New List(Of String) From {"/tmp/allegato.txt"}
         Dim err As String = ""
-        Assert.True(postino.InviaMail(err), err)
+        Assert.True(Compila(New SendMail.ThunderbirdSend(script), "/tmp/allegato.txt").InviaMail(err), err)
         Assert.Equal({"-compose", "to='a@example.com,b@example.com',cc='c@example.com',bcc='d@example.com',subject='Prova',body='riga uno<br>riga due',attachment='/tmp/allegato.txt'"}, Argomenti(script))
     End Sub
 

@@ -19,7 +19,7 @@ namespace jp.dip.rocketeer.Common
         }
 
         /// <summary>
-        /// Sets subject and body. Mode 4 leaves the encoding to the framework, in the encodings given;
+        /// Sets subject and body. Mode 4 hands both to the framework in the encodings given;
         /// modes 1 to 3 (older frameworks, -OldMode) write the subject as an encoded word and the
         /// body in the charset given. Returns "" on success, else the error text.
         /// </summary>

@@ -21,11 +21,9 @@ namespace jp.dip.rocketeer.Common
 
         public void SetFromAddress(string address)
         {
-            MailAddressCollection from = new MailAddressCollection();
-            AddAddresses(from, address);
-            if (0 < from.Count)
+            if (!CommonFunction.IsStringNull(address))
             {
-                FromAddress = from[0];
+                FromAddress = Parse(address) ?? FromAddress;
             }
         }
 
@@ -62,16 +60,27 @@ namespace jp.dip.rocketeer.Common
             {
                 return;
             }
-            foreach (string address in addresses.Split(','))
+            foreach (string address in addresses.Split(new[] { ',' }, StringSplitOptions.RemoveEmptyEntries))
             {
-                try
+                MailAddress parsed = Parse(address);
+                if (parsed != null)
                 {
-                    list.Add(new MailAddress(address.Trim()));
+                    list.Add(parsed);
                 }
-                catch (Exception)
-                {
-                    Console.Error.WriteLine("Error: Invalid MailAddress " + address);
-                }
+            }
+        }
+
+        /// <summary>The address, or null when it doesn't parse; that is reported on the console.</summary>
+        private static MailAddress Parse(string address)
+        {
+            try
+            {
+                return new MailAddress(address.Trim());
+            }
+            catch (Exception)
+            {
+                Console.Error.WriteLine("Error: Invalid MailAddress " + address);
+                return null;
             }
         }
 
