@@ -35,10 +35,10 @@ Public Class InvioSMTP
             err = "Smtp" & vbCrLf & "Mancano dei parametri indispensabili per il collegamento al server SMTP."
             Return False
         End If
-        If MailTo.Trim().LastIndexOf(";") <> -1 Then
+        If MailTo.Trim().EndsWith(";") Then
             MailTo = MailTo.Trim().Substring(0, Len(MailTo.Trim()) - 1)
         End If
-        If _from.Trim().LastIndexOf(";") <> -1 Then
+        If _from.Trim().EndsWith(";") Then
             _from = _from.Trim().Substring(0, Len(_from.Trim()) - 1)
         End If
         If Not (EmailAddressCheck(MailTo.Trim())) Then
@@ -52,8 +52,9 @@ Public Class InvioSMTP
 
         Dim ret As Boolean
         Dim i As Integer = 0
+        Dim m As System.Net.Mail.MailMessage = Nothing
         Try
-            Dim m As New System.Net.Mail.MailMessage
+            m = New System.Net.Mail.MailMessage
 
             m.From = New System.Net.Mail.MailAddress(_from)
             ' Empty entries are skipped, so a trailing ';' adds no recipient.
@@ -62,16 +63,15 @@ Public Class InvioSMTP
                     m.[To].Add(New System.Net.Mail.MailAddress(a.Trim))
                 End If
             Next
-            ' CC and CCN must not be Nothing. Trim would throw, and the catch turns the exception
-            ' into err.
-            If Not String.IsNullOrEmpty(CC.Trim()) Then
+            ' CC and CCN may be Nothing or empty: then no CC or BCC recipient is added.
+            If Not String.IsNullOrEmpty(CC) Then
                 For Each a As String In CC.Split(";"c)
                     If Not String.IsNullOrEmpty(a.Trim) Then
                         m.[CC].Add(New System.Net.Mail.MailAddress(a.Trim))
                     End If
                 Next
             End If
-            If Not String.IsNullOrEmpty(CCN.Trim()) Then
+            If Not String.IsNullOrEmpty(CCN) Then
                 For Each a As String In CCN.Split(";"c)
                     If Not String.IsNullOrEmpty(a.Trim) Then
                         m.Bcc.Add(New System.Net.Mail.MailAddress(a.Trim))
@@ -115,6 +115,7 @@ Public Class InvioSMTP
         Catch ex As Exception
             ' Any send or address-parsing error is returned as the exception message.
             err = ex.Message
+            If m IsNot Nothing Then m.Dispose()
             ret = False
         End Try
         Return ret

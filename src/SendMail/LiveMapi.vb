@@ -15,6 +15,10 @@ Public Class LiveMapi
         AddRecipients(email, SimpleMapi.MAPI_CC)
     End Sub
 
+    Public Sub AddRecipientBCC(ByVal email As String)
+        AddRecipients(email, SimpleMapi.MAPI_BCC)
+    End Sub
+
     Public Sub AddAttachment(ByVal percorso As String)
         _allegati.Add(percorso)
     End Sub

@@ -28,6 +28,9 @@ Namespace SendMail
                     If Me.CC <> "" Then
                         .AddRecipientCC(Me.CC)
                     End If
+                    If Me.CCN <> "" Then
+                        .AddRecipientBCC(Me.CCN)
+                    End If
                     Dim NumAtt As Integer = 0
 
                     If Not fileAllegati Is Nothing Then

@@ -5,7 +5,7 @@ Public Class InvioSMTPTests
         File.WriteAllText(allegato, "contenuto allegato")
         Using ini As New SendMailIni("[impostazioni]", "formatomail=html", "[/impostazioni]"), server As New SmtpListener(25)
             Dim postino As New SendMail.InvioSMTP("mittente@example.com", "127.0.0.1", "", "")
-            postino.MailTo = "dest@example.com"
+            postino.MailTo = "dest@example.com;altro@example.com"
             postino.CC = "uno@example.com;due@example.com"
             postino.CCN = "nascosto@example.com"
             postino.Oggetto = "Prova SMTP"
@@ -14,7 +14,7 @@ Public Class InvioSMTPTests
             Dim err As String = ""
             Assert.True(postino.InviaMail(err), err)
 
-            For Each a As String In {"dest", "uno", "due", "nascosto"}
+            For Each a As String In {"dest", "altro", "uno", "due", "nascosto"}
                 Assert.Contains("RCPT TO:<" & a & "@example.com>", server.Received())
             Next
             Dim m As MimeKit.MimeMessage = server.Message()
@@ -26,6 +26,13 @@ Public Class InvioSMTPTests
             Dim contenuto As New MemoryStream()
             parte.Content.DecodeTo(contenuto)
             Assert.Equal("contenuto allegato", Text.Encoding.UTF8.GetString(contenuto.ToArray()))
+        End Using
+
+        ' CC and CCN left unset.
+        Using server As New SmtpListener(25)
+            Dim err As String = ""
+            Assert.True(New SendMail.InvioSMTP("mittente@example.com", "127.0.0.1", "", "") With {.MailTo = "dest@example.com", .Oggetto = "Prova", .Testo = "testo"}.InviaMail(err), err)
+            Assert.Contains("RCPT TO:<dest@example.com>", server.Received())
         End Using
     End Sub
 

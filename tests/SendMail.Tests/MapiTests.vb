@@ -6,7 +6,7 @@ Public Class MapiTests
             Dim err As String = ""
             Assert.True(Compila(New SendMail.WindowsLiveMail(True), allegato).InviaMail(err), err)
             Assert.Equal(String.Join(vbLf, "Mode: dialog", "Subject: Prova", "To: a@example.com", "To: b@example.com", "CC: c@example.com",
-                "File: " & allegato, "", "riga uno" & vbCrLf & "riga due"), outbox.Registrato())
+                "BCC: d@example.com", "File: " & allegato, "", "riga uno" & vbCrLf & "riga due"), outbox.Registrato())
         End Using
     End Sub
 

@@ -41,8 +41,8 @@ namespace sendmail.net.Tests
         }
 
         /// <summary>
-        /// A few lines of SMTP server: one session on 127.0.0.1, every line it was sent kept. The port
-        /// stays below 32768, the highest that -SmtpServerPort takes.
+        /// A few lines of SMTP server: one session on 127.0.0.1, every line it was sent kept, on a free
+        /// port from 20000 up.
         /// </summary>
         private sealed class SmtpListener : IDisposable
         {
@@ -147,12 +147,14 @@ namespace sendmail.net.Tests
         }
 
         [Fact]
-        public void MissingRequiredOptionOrBodyExitsWithItsCode()
+        public void MissingOptionBodyOrFailedSendExitsWithItsCode()
         {
             Assert.Equal(253, Run("body", "-Subject", "s", "-Fromaddress", "from@example.com"));
             Assert.Equal(252, Run("body", "-SmtpServer", "127.0.0.1", "-Subject", "s", "-Fromaddress", "not an address"));
             Assert.Equal(251, Run("body", "-SmtpServer", "127.0.0.1", "-Fromaddress", "from@example.com"));
             Assert.Equal(249, Run("", "-SmtpServer", "127.0.0.1", "-Subject", "s", "-Fromaddress", "from@example.com"));
+            // An empty server name passes the check above and fails only in the send.
+            Assert.Equal(248, Run("body", "-SmtpServer", "", "-Subject", "s", "-Fromaddress", "from@example.com", "-ToAddress", "to@example.com"));
         }
     }
 }

@@ -122,7 +122,7 @@ namespace sendmail.net
                         }
                         try
                         {
-                            port = (ushort)Int16.Parse(sNum);
+                            port = UInt16.Parse(sNum);
                         }
                         catch
                         {
@@ -395,12 +395,13 @@ namespace sendmail.net
                         }
                         catch (SmtpException exMailException)
                         {
-                            exMailException.ToString();
+                            Console.WriteLine(exMailException.ToString());
                             errcode = 250;
                         }
                         catch (Exception ex)
                         {
                             Console.WriteLine(ex.ToString());
+                            errcode = 248;
                         }
                         finally
                         {
@@ -411,6 +412,7 @@ namespace sendmail.net
                     else
                     {
                         Console.WriteLine("ERORR: " + bodyStringSetRet);
+                        errcode = 247;
                     }
                 }
                 else
