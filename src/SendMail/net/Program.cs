@@ -18,7 +18,7 @@ namespace sendmail.net
         static int Main(string[] args)
         {
             int errcode = 0;
-            Encoding RScharset = null;
+            Encoding charset = null;
             FileVersionInfo fvi = FileVersionInfo.GetVersionInfo(Assembly.GetExecutingAssembly().Location);
             string ConsoleName = Assembly.GetEntryAssembly().Location;
             string[] tmpConsoleNames = ConsoleName.Split(new char[] { '\\' });
@@ -87,23 +87,22 @@ namespace sendmail.net
             //Encode Chars
             string iso = "iso-2022-jp";
             string utf = "utf-8";
-            string zmens = null;
+            string charsetName = null;
             //old Message
             bool oldFlag = false;
             //enable SSL
             bool enableSSL = false;
 
-            string[] hako = args;
-            int Max = hako.Length;
+            int Max = args.Length;
             for (int i = 0; i < Max; i++)
             {
-                switch (hako[i].ToLower())
+                switch (args[i].ToLower())
                 {
                     case "-charset":
-                        GetArgs(ref zmens, ref i, Max, hako, false);
+                        GetArgs(ref charsetName, ref i, Max, args, false);
                         break;
                     case "-subject":
-                        GetArgs(ref sSubject, ref i, Max, hako, false);
+                        GetArgs(ref sSubject, ref i, Max, args, false);
                         if (CommonFunction.IsStringNull(sSubject))
                         {
                             break;
@@ -111,11 +110,11 @@ namespace sendmail.net
                         sSubject = CommonMailFunction.SplitCrLf(sSubject.Trim());
                         break;
                     case "-smtpserver":
-                        GetArgs(ref SMTPServer, ref i, Max, hako, false);
+                        GetArgs(ref SMTPServer, ref i, Max, args, false);
                         break;
                     case "-smtpserverport":
                         string sNum = "";
-                        GetArgs(ref sNum, ref i, Max, hako, false);
+                        GetArgs(ref sNum, ref i, Max, args, false);
                         if (CommonFunction.IsStringNull(sNum))
                         {
                             break;
@@ -131,58 +130,58 @@ namespace sendmail.net
                         break;
                     case "-fromaddress":
                         string sFromaddress = "";
-                        GetArgs(ref sFromaddress, ref i, Max, hako, false);
+                        GetArgs(ref sFromaddress, ref i, Max, args, false);
                         MailAddress.SetFromAddress(sFromaddress);
                         break;
                     case "-toaddress":
                         string sToaddress = "";
-                        GetArgs(ref sToaddress, ref i, Max, hako, false);
+                        GetArgs(ref sToaddress, ref i, Max, args, false);
                         MailAddress.SetToAddress(sToaddress);
                         break;
                     case "-ccaddress":
                         string sCcaddress = "";
-                        GetArgs(ref sCcaddress, ref i, Max, hako, false);
+                        GetArgs(ref sCcaddress, ref i, Max, args, false);
                         MailAddress.SetCcAddress(sCcaddress);
                         break;
                     case "-bccaddress":
                         string sBccaddress = "";
-                        GetArgs(ref sBccaddress, ref i, Max, hako, false);
+                        GetArgs(ref sBccaddress, ref i, Max, args, false);
                         MailAddress.SetBccAddress(sBccaddress);
                         break;
                     case "-replytoaddress":
                         string sReplytoaddress = "";
-                        GetArgs(ref sReplytoaddress, ref i, Max, hako, false);
+                        GetArgs(ref sReplytoaddress, ref i, Max, args, false);
                         MailAddress.SetReplyToAddress(sReplytoaddress);
                         break;
                     case "-tolist":
                         string sToaddresslist = "";
-                        GetArgs(ref sToaddresslist, ref i, Max, hako, false);
+                        GetArgs(ref sToaddresslist, ref i, Max, args, false);
                         MailAddress.SetToAddressFromFile(sToaddresslist);
                         break;
                     case "-cclist":
                         string sCcaddresslist = "";
-                        GetArgs(ref sCcaddresslist, ref i, Max, hako, false);
+                        GetArgs(ref sCcaddresslist, ref i, Max, args, false);
                         MailAddress.SetCcAddressFromFile(sCcaddresslist);
                         break;
                     case "-bcclist":
                         string sBccaddresslist = "";
-                        GetArgs(ref sBccaddresslist, ref i, Max, hako, false);
+                        GetArgs(ref sBccaddresslist, ref i, Max, args, false);
                         MailAddress.SetBccAddressFromFile(sBccaddresslist);
                         break;
                     case "-attachfile":
-                        GetArgs(ref AttachFile, ref i, Max, hako, true);
+                        GetArgs(ref AttachFile, ref i, Max, args, true);
                         break;
                     case "-user":
-                        GetArgs(ref SMTPUser, ref i, Max, hako, false);
+                        GetArgs(ref SMTPUser, ref i, Max, args, false);
                         break;
                     case "-pass":
-                        GetArgs(ref SMTPPassword, ref i, Max, hako, false);
+                        GetArgs(ref SMTPPassword, ref i, Max, args, false);
                         break;
                     case "-certfile":
-                        GetArgs(ref certFileName, ref i, Max, hako, false);
+                        GetArgs(ref certFileName, ref i, Max, args, false);
                         break;
                     case "-certpassword":
-                        GetArgs(ref certPassword, ref i, Max, hako, false);
+                        GetArgs(ref certPassword, ref i, Max, args, false);
                         break;
                     case "-ssl":
                         enableSSL = true;
@@ -237,30 +236,30 @@ namespace sendmail.net
                     MailAddressGroup.MailListCopy(MailAddress.ReplyToAddresses, sendMSG.ReplyToList);
                 }
                 Console.WriteLine("\nset from " + sendMSG.From.ToString());
-                if (CommonFunction.IsStringNull(zmens))
+                if (CommonFunction.IsStringNull(charsetName))
                 {
-                    zmens = iso;
-                    RScharset = Encoding.GetEncoding(zmens);
+                    charsetName = iso;
+                    charset = Encoding.GetEncoding(charsetName);
                 }
                 else
                 {
                     try
                     {
-                        RScharset = Encoding.GetEncoding(zmens);
+                        charset = Encoding.GetEncoding(charsetName);
                     }
                     catch
                     {
-                        zmens = iso;
-                        RScharset = Encoding.GetEncoding(zmens);
+                        charsetName = iso;
+                        charset = Encoding.GetEncoding(charsetName);
                     }
                 }
                 //4.5以上で-oldmodeしていなければUTF-8に変更 (2014-03-02)
                 if (frameworkVersion == 2 && !oldFlag)
                 {
-                    zmens = utf;
-                    RScharset = Encoding.GetEncoding(zmens);
+                    charsetName = utf;
+                    charset = Encoding.GetEncoding(charsetName);
                 }
-                Console.WriteLine("set Mail CharSet = " + zmens);
+                Console.WriteLine("set Mail CharSet = " + charsetName);
 
                 Console.WriteLine("set subject " + sSubject);
                 // 内容をすべて取得
@@ -294,7 +293,7 @@ namespace sendmail.net
                 if (CommonFunction.IsStringNull(bodyString) == false)
                 {
 
-                    string bodyStringSetRet = CommonMailFunction.SetMailMessage(sendMSG, sSubject, RScharset, bodyString, RScharset, MessageMode);
+                    string bodyStringSetRet = CommonMailFunction.SetMailMessage(sendMSG, sSubject, charset, bodyString, charset, MessageMode);
                     if (CommonFunction.IsStringNull(bodyStringSetRet))
                     {
                         //添付ファイル設定
@@ -433,18 +432,18 @@ namespace sendmail.net
         {
             return true;
         }
-        static private void GetArgs(ref string iStr, ref int i, int iMax, string[] hako, bool IsAdd)
+        static private void GetArgs(ref string iStr, ref int i, int iMax, string[] args, bool IsAdd)
         {
             i = i + 1;
             if (i < iMax)
             {
                 if (IsAdd)
                 {
-                    iStr = iStr + "\n" + hako[i];
+                    iStr = iStr + "\n" + args[i];
                 }
                 else
                 {
-                    iStr = hako[i];
+                    iStr = args[i];
                 }
             }
         }
