@@ -54,7 +54,6 @@ Public Class Express
                         .Recipients.Add(a, Braranex.ExpressSend.MapiMailMessage.RecipientType.Bcc)
                     End If
                 Next
-                Dim index As Integer = 0
                 'Attaching Files
                 If fileAllegati IsNot Nothing Then
                     For Each file As String In fileAllegati

@@ -51,7 +51,6 @@ Public Class InvioSMTP
         End If
 
         Dim ret As Boolean
-        Dim i As Integer = 0
         Dim m As System.Net.Mail.MailMessage = Nothing
         Try
             m = New System.Net.Mail.MailMessage

@@ -31,13 +31,10 @@ Namespace SendMail
                     If Me.CCN <> "" Then
                         .AddRecipientBCC(Me.CCN)
                     End If
-                    Dim NumAtt As Integer = 0
-
                     If Not fileAllegati Is Nothing Then
                         For Each file As String In fileAllegati
                             ' Null or empty entries are skipped rather than attached.
                             If Not String.IsNullOrEmpty(file) Then
-                                NumAtt += 1
                                 .AddAttachment(file)
                             End If
                         Next
